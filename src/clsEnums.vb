@@ -4,23 +4,23 @@ Public Class clsEnums
         ''' Ribbon group values use the 100 range; menu command values use the 1000 range.
         ''' </summary>
         cRibbon_Group_Config = 101
-        cRibbon_Group_ImExport = 102
+        cRibbonGroup_ImportExport = 102
         cRibbon_Group_Help     = 103
 
-        cMenu_SelectDataBase           = 1001
-        cMenu_CheckDataBase            = 1002
-        cMenu_ProxySettings            = 1003
-        cMenu_SelectDataBaseConnection = 1004
+        cRibbonButtonSetConnection_UDL           = 1001
+        cRibbonButtonCreateTables            = 1002
+        cRibbonButtonProxySettings            = 1003
+        cRibbonButtonSetConnection_Properties = 1004
 
         ''' <summary>
         ''' Import, export, refresh and help commands start at 1010, separate from the configuration
         ''' commands.
         ''' </summary>
-        cMenu_ExportLizenzdaten = 1010
-        cMenu_ImportLizenzdatenWeb = 1011
-        cMenu_ImportLizenzdatenFile = 1012
-        cMenu_RefreshLizenz       = 1013
-        cMenu_Help = 1014
+        cRibbonButtonExportLisenceData = 1010
+        cRibbonButtonImportLisenceData_License = 1011
+        cRibbonButtonImportLisenceData_LicenseFile = 1012
+        cRibbonButtonUpdateLicesneData       = 1013
+        cRibbonButtonHelp = 1014
     End Enum
 
 End Class

@@ -33,7 +33,10 @@ Public Class frmMainExt
     Private _Ribbon As clsRibbon
     Private _RibbonStyle As clsRibbon.eStyles = clsRibbon.eStyles.Black
 
-    Private Declare Function LockWindowUpdate Lib "user32.dll" (ByVal hWndLock As IntPtr) As Boolean
+    Private Function LockWindowUpdate(ByVal hWndLock As IntPtr) As Boolean
+        If hWndLock = IntPtr.Zero Then ResumeLayout(True) : Invalidate(True) Else SuspendLayout()
+        Return True
+    End Function
 
     Public Sub New()
         ' Dieser Aufruf ist für den Designer erforderlich.
