@@ -35,15 +35,15 @@ Namespace AK.Standard.DevEx
             Return group
         End Function
 
-        Public Function AddBigButton(group As RibbonPageGroup, caption As String, id As Integer, helpId As Integer, icon16 As eIcons16, icon32 As eIcons32, description As String, accessibleName As String, shortcut As Keys, keyTip As String, visibility As BarItemVisibility, enabled As Boolean, clickHandler As EventHandler, beginGroup As Boolean) As BarButtonItem
+        Public Function AddBigButton(group As RibbonPageGroup, caption As String, id As Integer, helpId As Integer, icon16 As eIcons16, icon32 As eIcons32, description As String, accessibleName As String, shortcut As Keys, keyTip As String, visibility As BarItemVisibility, enabled As Boolean, clickHandler As EventHandler, isLast As Boolean) As BarButtonItem
             Dim button As New BarButtonItem With {.Caption = caption, .Id = id, .AccessibleDescription = description, .AccessibleName = accessibleName,
                 .ItemShortcut = shortcut, .Visibility = visibility, .Enabled = enabled}
             AddItem(group.ItemLinks, button, clickHandler)
             Return button
         End Function
 
-        Public Function AddSmallButton(group As RibbonPageGroup, caption As String, id As Integer, helpId As Integer, icon16 As eIcons16, icon32 As eIcons32, description As String, accessibleName As String, shortcut As Keys, keyTip As String, visibility As BarItemVisibility, enabled As Boolean, clickHandler As EventHandler, beginGroup As Boolean) As BarButtonItem
-            Return AddBigButton(group, caption, id, helpId, icon16, icon32, description, accessibleName, shortcut, keyTip, visibility, enabled, clickHandler, beginGroup)
+        Public Function AddSmallButton(group As RibbonPageGroup, caption As String, id As Integer, helpId As Integer, icon16 As eIcons16, icon32 As eIcons32, description As String, accessibleName As String, shortcut As Keys, keyTip As String, visibility As BarItemVisibility, enabled As Boolean, clickHandler As EventHandler, isLast As Boolean) As BarButtonItem
+            Return AddBigButton(group, caption, id, helpId, icon16, icon32, description, accessibleName, shortcut, keyTip, visibility, enabled, clickHandler, isLast)
         End Function
 
         ''' <summary>A drop-down with a check entry for each eStyles member; each entry's id is its eStyles value.</summary>

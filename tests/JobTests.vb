@@ -33,8 +33,10 @@ Public Class JobTests
     End Sub
 
     <Fact>
-    Public Sub Start_WithIniConnection_ShowsSourceMaskedPasswordStructureAndLicences()
+    Public Sub Start_WithIniConnection_ShowsSourceMaskedPasswordStructureAndStoredLicences()
         Ui.Reset(connected:=False, table:=True)
+        Dim key = Guid.NewGuid().ToString("B").ToUpper
+        Ui.Execute("INSERT INTO license VALUES ($1, 'MultiBaseCS', 400, 5, $2, now())", key, New Date(2030, 12, 31))
         IO.File.WriteAllText(Ui.IniFile, "[Default]" & vbLf & "ConnectionString_License=" & Ui.Connection & vbLf)
         Try
             Ui.Run(Sub(form)
@@ -43,7 +45,7 @@ Public Class JobTests
                        Assert.Contains("Password=****;", status)
                        Assert.DoesNotContain("Password=" & Builder.Password, status)
                        Assert.Contains("Datenbank-Struktur: geprüft, benötigte Datenbank-Struktur vorhanden", status)
-                       Assert.Contains("Es sind keine Lizenzen für MultiBaseCS gespeichert.", status)
+                       Assert.Contains($"Lizenz {key}: 5 Lizenz(en), gültig bis {New Date(2030, 12, 31):d}", status)
                        Assert.All(ConnectionButtons, Sub(id) Assert.True(Ui.Item(form, id).Enabled))
                    End Sub)
         Finally
@@ -89,7 +91,8 @@ Public Class JobTests
                    Assert.False(Ui.TableExists())
                    Ui.Click(form, Menu.cRibbonButtonCreateTables)
                    Assert.True(Ui.TableExists())
-                   Assert.Contains("Datenbank-Struktur: geprüft, benötigte Datenbank-Struktur vorhanden", Ui.Status(form))
+                   Assert.Contains("Datenbank-Struktur: geprüft, benötigte Datenbank-Struktur vorhanden" & vbCrLf &
+                                   "Es sind keine Lizenzen für MultiBaseCS gespeichert.", Ui.Status(form))
                    Assert.False(Ui.Item(form, Menu.cRibbonButtonCreateTables).Enabled)
                End Sub, Ui.Answer("Nein", "Datenbankstruktur erstellen?"), Ui.Answer("Ja"))
     End Sub

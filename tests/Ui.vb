@@ -2,6 +2,7 @@ Imports System.Threading
 Imports AK.MultiBaseCS.BaseClasses
 Imports AK.Standard.BaseClasses
 Imports DevExpress.XtraBars
+Imports Npgsql
 
 <Assembly: CollectionBehavior(DisableTestParallelization:=True)>
 
@@ -19,14 +20,21 @@ Public Class Ui
     Public Shared Sub Reset(Optional connected As Boolean = True, Optional table As Boolean = False)
         Microsoft.Win32.Registry.CurrentUser.DeleteSubKeyTree(RegistryRoot, False)
         IO.File.Delete(IniFile)
+        Execute("DROP TABLE IF EXISTS license")
         Dim db As New clsDataBaseLicense("MultiBaseCS", 400)
         db.SetConnectionFromConnectionString(Connection, connected)
-        Using command = db.Connection.CreateCommand()
-            command.CommandText = "DROP TABLE IF EXISTS license"
-            command.ExecuteNonQuery()
-        End Using
         If table Then db.CreateBataBaseStructure()
         db.Connection.Dispose()
+    End Sub
+
+    Public Shared Sub Execute(sql As String, ParamArray values() As Object)
+        Using db As New NpgsqlConnection(Connection), command As New NpgsqlCommand(sql, db)
+            db.Open()
+            For Each value In values
+                command.Parameters.Add(New NpgsqlParameter With {.Value = value})
+            Next
+            command.ExecuteNonQuery()
+        End Using
     End Sub
 
     Public Shared Function TableExists() As Boolean
