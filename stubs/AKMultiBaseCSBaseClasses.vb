@@ -114,22 +114,28 @@ Namespace AK.MultiBaseCS.BaseClasses
             End Get
         End Property
 
+        Private ReadOnly Property Builder As NpgsqlConnectionStringBuilder
+            Get
+                Return New NpgsqlConnectionStringBuilder(_ConnectionString)
+            End Get
+        End Property
+
         Public ReadOnly Property ConnectionHost As String
             Get
-                Return If(New NpgsqlConnectionStringBuilder(_ConnectionString).Host, "")
+                Return If(Builder.Host, "")
             End Get
         End Property
 
         ''' <summary>The port.</summary>
         Public ReadOnly Property ConnectionInstance As String
             Get
-                Return New NpgsqlConnectionStringBuilder(_ConnectionString).Port.ToString
+                Return Builder.Port.ToString
             End Get
         End Property
 
         Public ReadOnly Property ConnectionDataBase As String
             Get
-                Return If(New NpgsqlConnectionStringBuilder(_ConnectionString).Database, "")
+                Return If(Builder.Database, "")
             End Get
         End Property
 
@@ -145,8 +151,9 @@ Namespace AK.MultiBaseCS.BaseClasses
         ''' <summary>The stored proxy; Nothing for none.</summary>
         Public ReadOnly Property Proxy As Net.WebProxy
             Get
-                If Setting("Proxy_Address") = "" Then Return Nothing
-                Return New Net.WebProxy(Setting("Proxy_Address")) With {.Credentials = If(Setting("Proxy_User") = "", Nothing, New Net.NetworkCredential(Setting("Proxy_User"), Setting("Proxy_Password")))}
+                Dim address = Setting("Proxy_Address"), user = Setting("Proxy_User")
+                If address = "" Then Return Nothing
+                Return New Net.WebProxy(address) With {.Credentials = If(user = "", Nothing, New Net.NetworkCredential(user, Setting("Proxy_Password")))}
             End Get
         End Property
 

@@ -18,6 +18,14 @@ Public Class JobTests
         Return path
     End Function
 
+    ''' <summary>Runs a job by its button, then by its shortcut key; each time its dialog shows the text.</summary>
+    Private Shared Sub RunByButtonAndKey(id As Integer, key As Keys, shown As String)
+        Ui.Run(Sub(form)
+                   Ui.Click(form, id)
+                   Ui.PressKey(form, key)
+               End Sub, Ui.Answer("OK", shown), Ui.Answer("OK", shown))
+    End Sub
+
     <Fact>
     Public Sub Start_WithoutConnection_ShowsRibbonAndVersionAndDisablesWhatNeedsAConnection()
         Ui.Reset(connected:=False)
@@ -161,19 +169,13 @@ Public Class JobTests
     <Fact>
     Public Sub UpdateLicense_ByButtonAndF5_IsRefused()
         Ui.Reset(table:=True)
-        Ui.Run(Sub(form)
-                   Ui.Click(form, Menu.cRibbonButtonUpdateLicesneData)
-                   Ui.PressKey(form, Keys.F5)
-               End Sub, Ui.Answer("OK", "Aktualisierung nicht erfolgreich"), Ui.Answer("OK", "Aktualisierung nicht erfolgreich"))
+        RunByButtonAndKey(Menu.cRibbonButtonUpdateLicesneData, Keys.F5, "Aktualisierung nicht erfolgreich")
     End Sub
 
     <Fact>
     Public Sub Help_ByButtonAndF1_NamesTheHelpContext()
         Ui.Reset(connected:=False)
-        Ui.Run(Sub(form)
-                   Ui.Click(form, Menu.cRibbonButtonHelp)
-                   Ui.PressKey(form, Keys.F1)
-               End Sub, Ui.Answer("OK", "HID_win_Main"), Ui.Answer("OK", "HID_win_Main"))
+        RunByButtonAndKey(Menu.cRibbonButtonHelp, Keys.F1, "HID_win_Main")
     End Sub
 
     <Fact>
