@@ -417,7 +417,7 @@ Public Class frmMainExt
 
     Private Sub ChangeConnection_Properties()
 
-        Dim connectionStringForm As frmConnectionString
+        Dim connectionStringForm As frmConnectionString = Nothing
         Dim sConnectionString As String = ""
 
         Try
@@ -439,6 +439,10 @@ Public Class frmMainExt
 
             AddMessage(ex.Message)
 
+        Finally
+
+            connectionStringForm?.Dispose()
+
         End Try
 
     End Sub
@@ -454,7 +458,7 @@ Public Class frmMainExt
             With dlg
                 .Filter = "Datenbank-Verbindungsdateien (*.UDL, *.PostgreSQL, *.ConnectionString)|*.udl;*.postgresql;*.connectionstring"
                 .FilterIndex = 1
-                .InitialDirectory = Application.ExecutablePath
+                .InitialDirectory = Application.StartupPath
                 .Title = "Verbindungsdatei zur Lizenzdatenbank auswählen"
                 .CheckPathExists = True
                 .RestoreDirectory = False
@@ -672,29 +676,34 @@ Public Class frmMainExt
 
         ' WriteStartDocument below names this encoding in the XML declaration.
         oXMLobj = New Xml.XmlTextWriter(sFilePath, System.Text.Encoding.GetEncoding("ISO-8859-1"))
-        With oXMLobj
-            .Formatting = Xml.Formatting.Indented
-            .Indentation = 4
-            .WriteStartDocument()
-            ' The DOCTYPE name must match the root element written on the next line.
-            .WriteDocType("data", Nothing, Nothing, Nothing)
-            .WriteStartElement("data")
-            .WriteStartElement("LicenseDataBase")
+        Try
+            With oXMLobj
+                .Formatting = Xml.Formatting.Indented
+                .Indentation = 4
+                .WriteStartDocument()
+                ' The DOCTYPE name must match the root element written on the next line.
+                .WriteDocType("data", Nothing, Nothing, Nothing)
+                .WriteStartElement("data")
+                .WriteStartElement("LicenseDataBase")
 
-            WriteElement(oXMLobj, "Host", _LizDataBase.ConnectionHost)
-            WriteElement(oXMLobj, "Instance", _LizDataBase.ConnectionInstance)
-            WriteElement(oXMLobj, "DataBase", _LizDataBase.ConnectionDataBase)
-            ' WriteElement leaves out empty values. CheckSumCluster is always passed empty, so it
-            ' never appears in the file.
-            WriteElement(oXMLobj, "CheckSum", _LizDataBase.CheckSum)
-            WriteElement(oXMLobj, "CheckSumCluster", "")
+                WriteElement(oXMLobj, "Host", _LizDataBase.ConnectionHost)
+                WriteElement(oXMLobj, "Instance", _LizDataBase.ConnectionInstance)
+                WriteElement(oXMLobj, "DataBase", _LizDataBase.ConnectionDataBase)
+                ' WriteElement leaves out empty values. CheckSumCluster is always passed empty, so it
+                ' never appears in the file.
+                WriteElement(oXMLobj, "CheckSum", _LizDataBase.CheckSum)
+                WriteElement(oXMLobj, "CheckSumCluster", "")
 
 
-            .WriteEndElement()
-            .WriteEndElement()
-            .Close()
+                .WriteEndElement()
+                .WriteEndElement()
+                .Close()
 
-        End With
+            End With
+        Finally
+            ' Closes the file also when writing an element fails; closing it twice does nothing.
+            oXMLobj.Close()
+        End Try
 
         If IO.File.Exists(sFilePath) Then
             AK.Standard.Components.clsGlobalFunctions.ShowTaskDialog(Me, cAppTitle, "Export erfolgreich", Microsoft.Samples.TaskDialogIcon.Information, "Die Lizenz-Datenbank-Informationen wurden erfolgreich exportiert.", Microsoft.Samples.TaskDialogCommonButtons.Ok, "", 150, "", Microsoft.Samples.TaskDialogIcon.Information)

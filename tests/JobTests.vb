@@ -3,6 +3,7 @@ Imports AK.Standard.BaseClasses
 Imports AK.Standard.DevEx
 Imports DevExpress.LookAndFeel
 Imports Npgsql
+Imports System.Reflection
 Imports Menu = MultiBaseCS_Lizenzmanager.clsEnums.eMenuConstants
 
 ''' <summary>Each job of the ribbon, run from the started main window as a user would.</summary>
@@ -216,6 +217,25 @@ Public Class JobTests
                End Sub,
                Ui.Fill("OK", ("Adresse", "http://[falsch")),
                Ui.Answer("OK", "Aufrufliste:", "Falls Sie den Fehler nicht selber eingrenzen können"))
+    End Sub
+
+    <Fact>
+    Public Sub UnhandledException_ShowsTheErrorDialog_YesGoesOnNoEndsTheProgram()
+        Ui.Reset()
+        Dim application = GetType(frmMainExt).Assembly.GetType("MultiBaseCS_Lizenzmanager.My.MyProject").
+            GetProperty("Application", BindingFlags.NonPublic Or BindingFlags.Static).GetValue(Nothing)
+        Dim failure As Exception = Nothing
+        Try
+            Throw New InvalidOperationException("Aktion fehlgeschlagen", New IO.IOException("Datei gesperrt"))
+        Catch ex As Exception
+            failure = ex
+        End Try
+        For Each answer In {("Ja", False), ("Nein", True)}
+            Dim e As New ApplicationServices.UnhandledExceptionEventArgs(True, failure)
+            Ui.Run(Sub(form) application.GetType().GetMethod("OnUnhandledException", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(application, {e}),
+                   Ui.Answer(answer.Item1, "Aktion fehlgeschlagen", "Ursache:" & vbCrLf & "Datei gesperrt", "Aufrufliste:"))
+            Assert.Equal(answer.Item2, e.ExitApplication)
+        Next
     End Sub
 
 End Class

@@ -113,13 +113,16 @@ Namespace My
                         cLine = Split(stackTraceText.ToString, vbNewLine)
                         stackTraceText.Clear()
                         For inx As Integer = cLine.GetUpperBound(0) To cLine.GetLowerBound(0) Step -1
-                            Dim tLine As String = cLine(inx).ToString.Substring(1, cLine(inx).IndexOf("(") - 1).Trim
-                            If tLine.StartsWith("bei ") Then tLine = tLine.Substring(4).Trim
-                            If lastLine <> tLine Then
-                                If stackTraceText.Length > 0 Then stackTraceText.Append(vbNewLine)
-                                stackTraceText.Append(tLine)
+                            ' Lines without "(", such as empty lines or separator lines, name no method.
+                            If cLine(inx).IndexOf("(") > 0 Then
+                                Dim tLine As String = cLine(inx).ToString.Substring(1, cLine(inx).IndexOf("(") - 1).Trim
+                                If tLine.StartsWith("bei ") Then tLine = tLine.Substring(4).Trim
+                                If lastLine <> tLine Then
+                                    If stackTraceText.Length > 0 Then stackTraceText.Append(vbNewLine)
+                                    stackTraceText.Append(tLine)
+                                End If
+                                lastLine = tLine
                             End If
-                            lastLine = tLine
                         Next
                     End If
 
@@ -142,11 +145,12 @@ Namespace My
                         ShowErrorMessage = True
                     End If
                 Catch ex As Exception
-                    ShowErrorMessage = False
+                    ' The caller then shows its own message and asks whether to go on.
+                    Throw
                 End Try
 
             Catch ex As Exception
-                ShowErrorMessage = False
+                Throw
             End Try
         End Function
     End Class
