@@ -16,10 +16,10 @@ Public Class clsEnums
         ''' Import, export, refresh and help commands start at 1010, separate from the configuration
         ''' commands.
         ''' </summary>
-        cRibbonButtonExportLisenceData = 1010
-        cRibbonButtonImportLisenceData_License = 1011
-        cRibbonButtonImportLisenceData_LicenseFile = 1012
-        cRibbonButtonUpdateLicesneData       = 1013
+        cRibbonButtonExportLicenseData = 1010
+        cRibbonButtonImportLicenseData_License = 1011
+        cRibbonButtonImportLicenseData_LicenseFile = 1012
+        cRibbonButtonUpdateLicenseData       = 1013
         cRibbonButtonHelp = 1014
     End Enum
 

@@ -203,10 +203,10 @@ Public Class frmMainExt
 
 
         ribbonPageGroup = _Ribbon.AddGroup(ribbonPage, "Import/ Export", clsEnums.eMenuConstants.cRibbonGroup_ImportExport, 0, eIcons32.None, "Enthält Befehle zum Export und Import von MultiBaseCS Lizenzinformationen", True)
-        _Ribbon.AddSmallButton(ribbonPageGroup, "Lizenzinformationen exportieren", clsEnums.eMenuConstants.cRibbonButtonExportLisenceData, CInt(_HelpContext), eIcons16.Export7278, eIcons32.ConfigEyedropper3316, "Exportiert die Informationen der Lizenzdatenbank.", "Lizenzinformationen exportieren", Keys.None, "E", BarItemVisibility.Always, True, AddressOf Menu_Clicked, False)
-        _Ribbon.AddSmallButton(ribbonPageGroup, "Lizenzinformationen importieren", clsEnums.eMenuConstants.cRibbonButtonImportLisenceData_License, CInt(_HelpContext), eIcons16.Import7277, eIcons32.Lock3314, "Importiert die Lizenzinformationen mit Hilfe eines Lizenzschlüssels.", "Lizenzinformationen importieren", Keys.None, "I", BarItemVisibility.Always, True, AddressOf Menu_Clicked, False)
-        _Ribbon.AddSmallButton(ribbonPageGroup, "Lizenzdatei importieren", clsEnums.eMenuConstants.cRibbonButtonImportLisenceData_LicenseFile, CInt(_HelpContext), eIcons16.Import7276, eIcons32.DocumentSignature3311, "Importiert die Lizenzinformationen mit Hilfe einer Lizenzdatei.", "Lizenzdatei importieren", Keys.None, "T", BarItemVisibility.Always, True, AddressOf Menu_Clicked, False)
-        _Ribbon.AddBigButton(ribbonPageGroup, "Lizenz" & VbCrLf & "aktualisieren", clsEnums.eMenuConstants.cRibbonButtonUpdateLicesneData, CInt(_HelpContext), eIcons16.MergeData7279, eIcons32.Synch3320, "Synchronisiert die Lizenzinformationen mit dem Lizenzserver.", "Lizenz aktualisieren", Keys.F5, "A", BarItemVisibility.Always, True, AddressOf Menu_Clicked, False)
+        _Ribbon.AddSmallButton(ribbonPageGroup, "Lizenzinformationen exportieren", clsEnums.eMenuConstants.cRibbonButtonExportLicenseData, CInt(_HelpContext), eIcons16.Export7278, eIcons32.ConfigEyedropper3316, "Exportiert die Informationen der Lizenzdatenbank.", "Lizenzinformationen exportieren", Keys.None, "E", BarItemVisibility.Always, True, AddressOf Menu_Clicked, False)
+        _Ribbon.AddSmallButton(ribbonPageGroup, "Lizenzinformationen importieren", clsEnums.eMenuConstants.cRibbonButtonImportLicenseData_License, CInt(_HelpContext), eIcons16.Import7277, eIcons32.Lock3314, "Importiert die Lizenzinformationen mit Hilfe eines Lizenzschlüssels.", "Lizenzinformationen importieren", Keys.None, "I", BarItemVisibility.Always, True, AddressOf Menu_Clicked, False)
+        _Ribbon.AddSmallButton(ribbonPageGroup, "Lizenzdatei importieren", clsEnums.eMenuConstants.cRibbonButtonImportLicenseData_LicenseFile, CInt(_HelpContext), eIcons16.Import7276, eIcons32.DocumentSignature3311, "Importiert die Lizenzinformationen mit Hilfe einer Lizenzdatei.", "Lizenzdatei importieren", Keys.None, "T", BarItemVisibility.Always, True, AddressOf Menu_Clicked, False)
+        _Ribbon.AddBigButton(ribbonPageGroup, "Lizenz" & VbCrLf & "aktualisieren", clsEnums.eMenuConstants.cRibbonButtonUpdateLicenseData, CInt(_HelpContext), eIcons16.MergeData7279, eIcons32.Synch3320, "Synchronisiert die Lizenzinformationen mit dem Lizenzserver.", "Lizenz aktualisieren", Keys.F5, "A", BarItemVisibility.Always, True, AddressOf Menu_Clicked, False)
 
         ribbonPageGroup = _Ribbon.AddGroup(ribbonPage, "Hilfe", clsEnums.eMenuConstants.cRibbon_Group_Help, 0, eIcons32.None, "Enthält Befehle zum Aufruf der MultiBaseCS Online-Hilfe", True)
         _Ribbon.AddBigButton(ribbonPageGroup, "Hilfe", clsEnums.eMenuConstants.cRibbonButtonHelp, CInt(_HelpContext), eIcons16.Help7006, eIcons32.Help3036, "Öffnet die Online-Hilfe für den MultiBaseCS Lizenzmanager.", "Hilfe öffnen", Keys.F1, "H", BarItemVisibility.Always, True, AddressOf Menu_Clicked, False)
@@ -236,11 +236,11 @@ Public Class frmMainExt
         ' Export, import, proxy and update need a live Connection. If _LizDataBase is Nothing, the
         ' ?. operator yields Nothing and these buttons are disabled.
         _Ribbon.ButtonIsEnabled(clsEnums.eMenuConstants.cRibbonButtonCreateTables) = _CreateTables
-        _Ribbon.ButtonIsEnabled(clsEnums.eMenuConstants.cRibbonButtonExportLisenceData) = (_LizDataBase?.Connection IsNot Nothing)
-        _Ribbon.ButtonIsEnabled(clsEnums.eMenuConstants.cRibbonButtonImportLisenceData_LicenseFile) = (_LizDataBase?.Connection IsNot Nothing)
-        _Ribbon.ButtonIsEnabled(clsEnums.eMenuConstants.cRibbonButtonImportLisenceData_License) = (_LizDataBase?.Connection IsNot Nothing)
+        _Ribbon.ButtonIsEnabled(clsEnums.eMenuConstants.cRibbonButtonExportLicenseData) = (_LizDataBase?.Connection IsNot Nothing)
+        _Ribbon.ButtonIsEnabled(clsEnums.eMenuConstants.cRibbonButtonImportLicenseData_LicenseFile) = (_LizDataBase?.Connection IsNot Nothing)
+        _Ribbon.ButtonIsEnabled(clsEnums.eMenuConstants.cRibbonButtonImportLicenseData_License) = (_LizDataBase?.Connection IsNot Nothing)
         _Ribbon.ButtonIsEnabled(clsEnums.eMenuConstants.cRibbonButtonProxySettings) = (_LizDataBase?.Connection IsNot Nothing)
-        _Ribbon.ButtonIsEnabled(clsEnums.eMenuConstants.cRibbonButtonUpdateLicesneData) = (_LizDataBase?.Connection IsNot Nothing)
+        _Ribbon.ButtonIsEnabled(clsEnums.eMenuConstants.cRibbonButtonUpdateLicenseData) = (_LizDataBase?.Connection IsNot Nothing)
 
         ' This relies on _RibbonStyle holding a style menu id, as set in PrepareRibbon and
         ' Menu_Clicked.
@@ -269,16 +269,16 @@ Public Class frmMainExt
                 Case clsEnums.eMenuConstants.cRibbonButtonProxySettings
                     ShowProxySettings()
 
-                Case clsEnums.eMenuConstants.cRibbonButtonExportLisenceData
+                Case clsEnums.eMenuConstants.cRibbonButtonExportLicenseData
                     ExportDataBaseInformation()
 
-                Case clsEnums.eMenuConstants.cRibbonButtonImportLisenceData_License
+                Case clsEnums.eMenuConstants.cRibbonButtonImportLicenseData_License
                     ImportLizenzdatenWeb()
 
-                Case clsEnums.eMenuConstants.cRibbonButtonImportLisenceData_LicenseFile
+                Case clsEnums.eMenuConstants.cRibbonButtonImportLicenseData_LicenseFile
                     ImportLizenzdatenFile()
 
-                Case clsEnums.eMenuConstants.cRibbonButtonUpdateLicesneData
+                Case clsEnums.eMenuConstants.cRibbonButtonUpdateLicenseData
                     UpdateLizenzData()
 
                 Case clsEnums.eMenuConstants.cRibbonButtonHelp
@@ -622,7 +622,7 @@ Public Class frmMainExt
             Exit Sub
         End If
 
-        If Not _LizDataBase.CreateBataBaseStructure() Then
+        If Not _LizDataBase.CreateDataBaseStructure() Then
             AK.Standard.Components.clsGlobalFunctions.ShowTaskDialog(Me, cAppTitle, "Fehler beim Erstellen der Datenbankstruktur.", Microsoft.Samples.TaskDialogIcon.Warning, sMessage, Microsoft.Samples.TaskDialogCommonButtons.Ok, "", 200, "", Microsoft.Samples.TaskDialogIcon.Information)
         End If
 

@@ -78,7 +78,7 @@ Namespace AK.MultiBaseCS.BaseClasses
             Return _ConnectionChecked
         End Function
 
-        Public Function CreateBataBaseStructure() As Boolean
+        Public Function CreateDataBaseStructure() As Boolean
             Try
                 Using command = CreateCommand("CREATE TABLE IF NOT EXISTS license (guid varchar(38) PRIMARY KEY, product varchar(50) NOT NULL, number integer NOT NULL, " &
                                               "license_count integer NOT NULL, valid_until date, last_update timestamp)")

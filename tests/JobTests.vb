@@ -10,8 +10,8 @@ Imports Menu = MultiBaseCS_Lizenzmanager.clsEnums.eMenuConstants
 Public Class JobTests
 
     Private Shared ReadOnly Builder As New NpgsqlConnectionStringBuilder(Ui.Connection)
-    Private Shared ReadOnly ConnectionButtons As Integer() = {Menu.cRibbonButtonExportLisenceData, Menu.cRibbonButtonImportLisenceData_License,
-        Menu.cRibbonButtonImportLisenceData_LicenseFile, Menu.cRibbonButtonProxySettings, Menu.cRibbonButtonUpdateLicesneData}
+    Private Shared ReadOnly ConnectionButtons As Integer() = {Menu.cRibbonButtonExportLicenseData, Menu.cRibbonButtonImportLicenseData_License,
+        Menu.cRibbonButtonImportLicenseData_LicenseFile, Menu.cRibbonButtonProxySettings, Menu.cRibbonButtonUpdateLicenseData}
 
     Private Shared Function TempFile(name As String) As String
         Dim path = IO.Path.Combine(IO.Path.GetTempPath(), name)
@@ -127,7 +127,7 @@ Public Class JobTests
     Public Sub Export_WritesTheConnectionInformationToXml()
         Ui.Reset(table:=True)
         Dim file = TempFile("Lizenzinformationen.xml")
-        Ui.Run(Sub(form) Ui.Click(form, Menu.cRibbonButtonExportLisenceData), Ui.ChooseFile(file), Ui.Answer("OK", "Export erfolgreich"))
+        Ui.Run(Sub(form) Ui.Click(form, Menu.cRibbonButtonExportLicenseData), Ui.ChooseFile(file), Ui.Answer("OK", "Export erfolgreich"))
         Dim data = XDocument.Load(file).Root.Element("LicenseDataBase")
         Assert.Equal(Builder.Host, data.Element("Host").Value)
         Assert.Equal(Builder.Port.ToString, data.Element("Instance").Value)
@@ -140,8 +140,8 @@ Public Class JobTests
         Ui.Reset(table:=True)
         Const cPrompt As String = "Bitte geben Sie den Lizenzschlüssel an."
         Ui.Run(Sub(form)
-                   Ui.Click(form, Menu.cRibbonButtonImportLisenceData_License)
-                   Ui.Click(form, Menu.cRibbonButtonImportLisenceData_License)
+                   Ui.Click(form, Menu.cRibbonButtonImportLicenseData_License)
+                   Ui.Click(form, Menu.cRibbonButtonImportLicenseData_License)
                End Sub,
                Ui.Fill("OK", (cPrompt, "ABC-123")),
                Sub(dialog)
@@ -160,7 +160,7 @@ Public Class JobTests
         Ui.Reset(table:=True)
         Dim file = TempFile("Kunde.melrevikLicense")
         IO.File.WriteAllText(file, "LIZENZ")
-        Ui.Run(Sub(form) Ui.Click(form, Menu.cRibbonButtonImportLisenceData_LicenseFile), Ui.ChooseFile(file),
+        Ui.Run(Sub(form) Ui.Click(form, Menu.cRibbonButtonImportLicenseData_LicenseFile), Ui.ChooseFile(file),
                Sub(dialog)
                    Assert.Contains("Kunde.melrevikLicense (6 Bytes) wurde abgelehnt", Ui.MainStatus())
                    Ui.Answer("OK", "Fehler beim Import")(dialog)
@@ -170,7 +170,7 @@ Public Class JobTests
     <Fact>
     Public Sub UpdateLicense_ByButtonAndF5_IsRefused()
         Ui.Reset(table:=True)
-        RunByButtonAndKey(Menu.cRibbonButtonUpdateLicesneData, Keys.F5, "Aktualisierung nicht erfolgreich")
+        RunByButtonAndKey(Menu.cRibbonButtonUpdateLicenseData, Keys.F5, "Aktualisierung nicht erfolgreich")
     End Sub
 
     <Fact>

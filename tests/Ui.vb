@@ -23,7 +23,7 @@ Public Class Ui
         Execute("DROP TABLE IF EXISTS license")
         Dim db As New clsDataBaseLicense("MultiBaseCS", 400)
         db.SetConnectionFromConnectionString(Connection, connected)
-        If table Then db.CreateBataBaseStructure()
+        If table Then db.CreateDataBaseStructure()
         db.Connection.Dispose()
     End Sub
 
