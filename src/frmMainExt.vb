@@ -196,20 +196,20 @@ Public Class frmMainExt
 
         'Gruppen auf Seiten erstellen
         Dim ribbonPageGroup As DevExpress.XtraBars.Ribbon.RibbonPageGroup = _Ribbon.AddGroup(ribbonPage, "Konfiguration", clsEnums.eMenuConstants.cRibbon_Group_Config, 0, eIcons32.None, "Enthält Befehle zur Konfiguration der MultiBaseCS Lizenzdatenbank", True)
-        _Ribbon.AddBigButton(ribbonPageGroup, "Lizenzdatenbank" & vbCrLf & "festlegen (UDL)", clsEnums.eMenuConstants.cRibbonButtonSetConnection_UDL, CInt(_HelpContext), eIcons16.DatabaseConnect7581, eIcons32.DatabaseConnect3015, "Lizenzdatenbank über eine Datenverknüpfungsdatei festlegen", "Lizenzdatenbank auswählen", Keys.None, "U", BarItemVisibility.Always, True, AddressOf Menu_Clicked, False)
-        _Ribbon.AddBigButton(ribbonPageGroup, "Lizenzdatenbank" & vbCrLf & "festlegen", clsEnums.eMenuConstants.cRibbonButtonSetConnection_Properties, CInt(_HelpContext), eIcons16.DatabaseConnect7579, eIcons32.DatabaseConnect3295, "Lizenzdatenbank über Verbindungsinformationen festlegen", "Lizenzdatenbank festlegen", Keys.None, "F", BarItemVisibility.Always, True, AddressOf Menu_Clicked, False)
-        _Ribbon.AddBigButton(ribbonPageGroup, "Datenbankstruktur" & vbcrlf & "prüfen/ erstellen", clsEnums.eMenuConstants.cRibbonButtonCreateTables, CInt(_HelpContext), eIcons16.Key7202, eIcons32.ToolsSetupDatabaseOptionsFile3014, "Prüft die Struktur der Datenbanksumme und passt diese gegebenenfalls an.", "Datenbankstruktur prüfen/ erstellen", Keys.None, "D", BarItemVisibility.Always, True, AddressOf Menu_Clicked, False)
-        _Ribbon.AddBigButton(ribbonPageGroup, "Proxy-" & vbCrLf & "Einstellungen", clsEnums.eMenuConstants.cRibbonButtonProxySettings, CInt(_HelpContext), eIcons16.Call7011, eIcons32.Server3323, "Öffnet den Dialog zur Konfiguration der Proxy-Einstellungen.", "Proxy-Einstellungen", Keys.None, "P", BarItemVisibility.Always, True, AddressOf Menu_Clicked, False)
+        _Ribbon.AddBigButton(ribbonPageGroup, "Lizenzdatenbank" & vbCrLf & "festlegen (UDL)", clsEnums.eMenuConstants.cRibbonButtonSetConnection_UDL, _HelpContext, eIcons16.DatabaseConnect7581, eIcons32.DatabaseConnect3015, "Lizenzdatenbank über eine Datenverknüpfungsdatei festlegen", "Lizenzdatenbank auswählen", Keys.None, "U", BarItemVisibility.Always, True, AddressOf Menu_Clicked, False)
+        _Ribbon.AddBigButton(ribbonPageGroup, "Lizenzdatenbank" & vbCrLf & "festlegen", clsEnums.eMenuConstants.cRibbonButtonSetConnection_Properties, _HelpContext, eIcons16.DatabaseConnect7579, eIcons32.DatabaseConnect3295, "Lizenzdatenbank über Verbindungsinformationen festlegen", "Lizenzdatenbank festlegen", Keys.None, "F", BarItemVisibility.Always, True, AddressOf Menu_Clicked, False)
+        _Ribbon.AddBigButton(ribbonPageGroup, "Datenbankstruktur" & vbcrlf & "prüfen/ erstellen", clsEnums.eMenuConstants.cRibbonButtonCreateTables, _HelpContext, eIcons16.Key7202, eIcons32.ToolsSetupDatabaseOptionsFile3014, "Prüft die Struktur der Datenbanksumme und passt diese gegebenenfalls an.", "Datenbankstruktur prüfen/ erstellen", Keys.None, "D", BarItemVisibility.Always, True, AddressOf Menu_Clicked, False)
+        _Ribbon.AddBigButton(ribbonPageGroup, "Proxy-" & vbCrLf & "Einstellungen", clsEnums.eMenuConstants.cRibbonButtonProxySettings, _HelpContext, eIcons16.Call7011, eIcons32.Server3323, "Öffnet den Dialog zur Konfiguration der Proxy-Einstellungen.", "Proxy-Einstellungen", Keys.None, "P", BarItemVisibility.Always, True, AddressOf Menu_Clicked, False)
 
 
         ribbonPageGroup = _Ribbon.AddGroup(ribbonPage, "Import/ Export", clsEnums.eMenuConstants.cRibbonGroup_ImportExport, 0, eIcons32.None, "Enthält Befehle zum Export und Import von MultiBaseCS Lizenzinformationen", True)
-        _Ribbon.AddSmallButton(ribbonPageGroup, "Lizenzinformationen exportieren", clsEnums.eMenuConstants.cRibbonButtonExportLicenseData, CInt(_HelpContext), eIcons16.Export7278, eIcons32.ConfigEyedropper3316, "Exportiert die Informationen der Lizenzdatenbank.", "Lizenzinformationen exportieren", Keys.None, "E", BarItemVisibility.Always, True, AddressOf Menu_Clicked, False)
-        _Ribbon.AddSmallButton(ribbonPageGroup, "Lizenzinformationen importieren", clsEnums.eMenuConstants.cRibbonButtonImportLicenseData_License, CInt(_HelpContext), eIcons16.Import7277, eIcons32.Lock3314, "Importiert die Lizenzinformationen mit Hilfe eines Lizenzschlüssels.", "Lizenzinformationen importieren", Keys.None, "I", BarItemVisibility.Always, True, AddressOf Menu_Clicked, False)
-        _Ribbon.AddSmallButton(ribbonPageGroup, "Lizenzdatei importieren", clsEnums.eMenuConstants.cRibbonButtonImportLicenseData_LicenseFile, CInt(_HelpContext), eIcons16.Import7276, eIcons32.DocumentSignature3311, "Importiert die Lizenzinformationen mit Hilfe einer Lizenzdatei.", "Lizenzdatei importieren", Keys.None, "T", BarItemVisibility.Always, True, AddressOf Menu_Clicked, False)
-        _Ribbon.AddBigButton(ribbonPageGroup, "Lizenz" & VbCrLf & "aktualisieren", clsEnums.eMenuConstants.cRibbonButtonUpdateLicenseData, CInt(_HelpContext), eIcons16.MergeData7279, eIcons32.Synch3320, "Synchronisiert die Lizenzinformationen mit dem Lizenzserver.", "Lizenz aktualisieren", Keys.F5, "A", BarItemVisibility.Always, True, AddressOf Menu_Clicked, False)
+        _Ribbon.AddSmallButton(ribbonPageGroup, "Lizenzinformationen exportieren", clsEnums.eMenuConstants.cRibbonButtonExportLicenseData, _HelpContext, eIcons16.Export7278, eIcons32.ConfigEyedropper3316, "Exportiert die Informationen der Lizenzdatenbank.", "Lizenzinformationen exportieren", Keys.None, "E", BarItemVisibility.Always, True, AddressOf Menu_Clicked, False)
+        _Ribbon.AddSmallButton(ribbonPageGroup, "Lizenzinformationen importieren", clsEnums.eMenuConstants.cRibbonButtonImportLicenseData_License, _HelpContext, eIcons16.Import7277, eIcons32.Lock3314, "Importiert die Lizenzinformationen mit Hilfe eines Lizenzschlüssels.", "Lizenzinformationen importieren", Keys.None, "I", BarItemVisibility.Always, True, AddressOf Menu_Clicked, False)
+        _Ribbon.AddSmallButton(ribbonPageGroup, "Lizenzdatei importieren", clsEnums.eMenuConstants.cRibbonButtonImportLicenseData_LicenseFile, _HelpContext, eIcons16.Import7276, eIcons32.DocumentSignature3311, "Importiert die Lizenzinformationen mit Hilfe einer Lizenzdatei.", "Lizenzdatei importieren", Keys.None, "T", BarItemVisibility.Always, True, AddressOf Menu_Clicked, False)
+        _Ribbon.AddBigButton(ribbonPageGroup, "Lizenz" & VbCrLf & "aktualisieren", clsEnums.eMenuConstants.cRibbonButtonUpdateLicenseData, _HelpContext, eIcons16.MergeData7279, eIcons32.Synch3320, "Synchronisiert die Lizenzinformationen mit dem Lizenzserver.", "Lizenz aktualisieren", Keys.F5, "A", BarItemVisibility.Always, True, AddressOf Menu_Clicked, False)
 
         ribbonPageGroup = _Ribbon.AddGroup(ribbonPage, "Hilfe", clsEnums.eMenuConstants.cRibbon_Group_Help, 0, eIcons32.None, "Enthält Befehle zum Aufruf der MultiBaseCS Online-Hilfe", True)
-        _Ribbon.AddBigButton(ribbonPageGroup, "Hilfe", clsEnums.eMenuConstants.cRibbonButtonHelp, CInt(_HelpContext), eIcons16.Help7006, eIcons32.Help3036, "Öffnet die Online-Hilfe für den MultiBaseCS Lizenzmanager.", "Hilfe öffnen", Keys.F1, "H", BarItemVisibility.Always, True, AddressOf Menu_Clicked, False)
+        _Ribbon.AddBigButton(ribbonPageGroup, "Hilfe", clsEnums.eMenuConstants.cRibbonButtonHelp, _HelpContext, eIcons16.Help7006, eIcons32.Help3036, "Öffnet die Online-Hilfe für den MultiBaseCS Lizenzmanager.", "Hilfe öffnen", Keys.F1, "H", BarItemVisibility.Always, True, AddressOf Menu_Clicked, False)
 
         ' Style entries call Menu_Clicked as well. They match no Case below and are handled
         ' through GetRibbonStyle.
@@ -244,7 +244,7 @@ Public Class frmMainExt
 
         ' This relies on _RibbonStyle holding a style menu id, as set in PrepareRibbon and
         ' Menu_Clicked.
-        _Ribbon.ButtonIsChecked(CInt(_RibbonStyle)) = True
+        _Ribbon.ButtonIsChecked(_RibbonStyle) = True
 
     End Sub
 
@@ -390,7 +390,7 @@ Public Class frmMainExt
                         ' Example: "   bei Ns.Cls.Run(String s)" gives "bei Ns.Cls.Run", and after
                         ' the next line "Ns.Cls.Run". Lines without "(", or with "(" at position
                         ' 0, are skipped.
-                        sMethod = aSplit(j).ToString.Substring(1, aSplit(j).IndexOf("(") - 1).Trim
+                        sMethod = aSplit(j).Substring(1, aSplit(j).IndexOf("(") - 1).Trim
                         ' Only the German "bei " frame prefix is removed. Frames in other
                         ' languages keep their prefix.
                         If sMethod.StartsWith("bei ") Then sMethod = sMethod.Substring(4).Trim
@@ -760,7 +760,7 @@ Public Class frmMainExt
 
         ' A cancelled dialog leaves sText empty, and the Sub ends here.
         sText = sText.Trim
-        If sText.ToString = "" Then Exit Sub
+        If sText = "" Then Exit Sub
 
         If Not AK.Standard.Components.clsGlobalFunctions.IsGUID(sText.Trim) Then
 

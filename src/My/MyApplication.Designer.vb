@@ -115,7 +115,7 @@ Namespace My
                         For inx As Integer = cLine.GetUpperBound(0) To cLine.GetLowerBound(0) Step -1
                             ' Lines without "(", such as empty lines or separator lines, name no method.
                             If cLine(inx).IndexOf("(") > 0 Then
-                                Dim tLine As String = cLine(inx).ToString.Substring(1, cLine(inx).IndexOf("(") - 1).Trim
+                                Dim tLine As String = cLine(inx).Substring(1, cLine(inx).IndexOf("(") - 1).Trim
                                 If tLine.StartsWith("bei ") Then tLine = tLine.Substring(4).Trim
                                 If lastLine <> tLine Then
                                     If stackTraceText.Length > 0 Then stackTraceText.Append(vbNewLine)
@@ -130,7 +130,7 @@ Namespace My
 
                     Cursor.Current = Cursors.Default
 
-                    Dim cVal = clsGlobalFunctions.ShowTaskDialog(CObj(Me.MainForm), Fehlertitel, exc.Message & vbNewLine & vbNewLine &
+                    Dim cVal = clsGlobalFunctions.ShowTaskDialog(Me.MainForm, Fehlertitel, exc.Message & vbNewLine & vbNewLine &
                                                    "Möchten Sie die Programmausführung fortsetzen?",
                                                    Microsoft.Samples.TaskDialogIcon.Warning, info,
                                                    Microsoft.Samples.TaskDialogCommonButtons.Yes Or Microsoft.Samples.TaskDialogCommonButtons.No, stackInfo, 270,
