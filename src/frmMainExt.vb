@@ -221,8 +221,7 @@ Public Class frmMainExt
     Private Sub CreateStatusBar()
 
         Me.statusVersion = New DevExpress.XtraBars.BarStaticItem
-        Dim sVersion As String = "Version: " & _App.Version.Version
-        statusVersion.Caption = sVersion
+        statusVersion.Caption = "Version: " & _App.Version.Version
         statusVersion.Id = 2
 
         statusVersion.Alignment = DevExpress.XtraBars.BarItemLinkAlignment.Right
@@ -578,8 +577,7 @@ Public Class frmMainExt
 
                 sbMessage.Append("Datenbank-Struktur: geprüft, benötigte Datenbank-Struktur vorhanden" & vbCrLf)
 
-                sConnectionString = _LizDataBase.License_Status.Trim
-                sbMessage.Append(sConnectionString)
+                sbMessage.Append(_LizDataBase.License_Status.Trim)
                 txtDataBaseStatus.Text = ""
                 AddMessage(sbMessage.ToString)
 

@@ -71,7 +71,6 @@ Namespace My
         ''' <remarks></remarks>
         Private Function ShowErrorMessage(ByRef exc As Exception) As Boolean
             Try
-                Dim stackTrace As New StackTrace()
                 Dim info As String = ""
                 Dim stackInfo As String = ""
 
@@ -80,14 +79,10 @@ Namespace My
 
                 Dim val = False
                 Dim inxExc As Exception = exc
-                Dim myLines As New List(Of String)
                 Dim cLine() As String
                 Dim lastLine As String = ""
 
                 Try
-                    Dim callerMethodName As String = stackTrace.GetFrame(1).GetMethod().Name
-                    Dim callerClassName As String = stackTrace.GetFrame(1).GetMethod().ReflectedType.FullName
-
                     stackTraceText.Append(exc.StackTrace.ToString)
                     While Not val
                         If inxExc IsNot Nothing Then
