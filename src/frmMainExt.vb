@@ -327,14 +327,14 @@ Public Class frmMainExt
         Dim sStack As String = ""
         Dim sbReason As New Text.StringBuilder
         Dim sbStack As New Text.StringBuilder
-        Dim i As Boolean = False
+        Dim bDone As Boolean = False
         Dim ex As Exception = exc
         Dim aSplit() As String, sMethod As String, sLastMethod As String = ""
 
         Try
 
             sbStack.Append(exc.StackTrace.ToString)
-            While i = False
+            While bDone = False
 
                 If Not ex Is Nothing Then
 
@@ -783,7 +783,7 @@ Public Class frmMainExt
     Private Sub ImportLizenzdatenFile()
 
         Dim openFileDialog As New OpenFileDialog
-        Dim sTemp As String = ""
+        Dim sFilePath As String = ""
         Dim sMessage As String = "Die Lizenzinformationen konnten nicht importiert werden."
 
         ' Same rule as the export: both a connection and a completed structure check are required.
@@ -802,14 +802,14 @@ Public Class frmMainExt
             .DefaultExt = "*.melrevikLicense"
 
             If .ShowDialog(Me) <> DialogResult.OK Then Exit Sub
-            sTemp = .FileName
+            sFilePath = .FileName
 
-            If sTemp = "" Then Exit Sub
+            If sFilePath = "" Then Exit Sub
 
         End With
 
 
-        If _LizDataBase.Import_LicenseFile(sTemp) Then
+        If _LizDataBase.Import_LicenseFile(sFilePath) Then
             AK.Standard.Components.clsGlobalFunctions.ShowTaskDialog(Me, cAppTitle, "Import erfolgreich", Microsoft.Samples.TaskDialogIcon.Information, "Die Lizenz wurde erfolgreich importiert.", Microsoft.Samples.TaskDialogCommonButtons.Ok, "", 200, "", Microsoft.Samples.TaskDialogIcon.Information)
         Else
             AK.Standard.Components.clsGlobalFunctions.ShowTaskDialog(Me, cAppTitle, "Fehler beim Import", Microsoft.Samples.TaskDialogIcon.Warning, sMessage, Microsoft.Samples.TaskDialogCommonButtons.Ok, "", 200, "", Microsoft.Samples.TaskDialogIcon.Information)

@@ -77,14 +77,14 @@ Namespace My
                 Dim ursache As New Text.StringBuilder
                 Dim stackTraceText As New Text.StringBuilder
 
-                Dim val = False
+                Dim done = False
                 Dim inxExc As Exception = exc
                 Dim cLine() As String
                 Dim lastLine As String = ""
 
                 Try
                     stackTraceText.Append(exc.StackTrace.ToString)
-                    While Not val
+                    While Not done
                         If inxExc IsNot Nothing Then
                             If inxExc.InnerException IsNot Nothing Then
                                 If Not ursache.ToString.Contains(inxExc.InnerException.Message) Then
